@@ -2,24 +2,12 @@
 ''' Asks for the user ID and password for the claims reception service.
 ''' </summary>
 Friend Class LoginForm
+    Inherits CredentialForm
 
-    Friend Property UserId As String
-        Get
-            Return txtUserId.Text
-        End Get
-        Set(value As String)
-            txtUserId.Text = value
-        End Set
-    End Property
-
-    Friend Property Password As String
-        Get
-            Return txtPassword.Text
-        End Get
-        Set(value As String)
-            txtPassword.Text = value
-        End Set
-    End Property
+    Friend Sub New()
+        Text = "ログイン"
+        lblTargetTitle.Text = "接続先"
+    End Sub
 
     Friend Property ReadOnlyUserId As Boolean
         Get
@@ -35,10 +23,10 @@ Friend Class LoginForm
     ''' </summary>
     Friend Property SendURL As String
         Get
-            Return lblSendURL.Text
+            Return lblTarget.Text
         End Get
         Set(value As String)
-            lblSendURL.Text = value
+            lblTarget.Text = value
         End Set
     End Property
 End Class

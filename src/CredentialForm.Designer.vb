@@ -1,5 +1,5 @@
 <Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()>
-Partial Class ProxyForm
+Partial Class CredentialForm
     Inherits Form
 
     <DebuggerNonUserCode()>
@@ -17,8 +17,8 @@ Partial Class ProxyForm
 
     <DebuggerStepThrough()>
     Private Sub InitializeComponent()
-        Me.lblProxyServerUrlTitle = New Label()
-        Me.lblProxyServerUrl = New Label()
+        Me.lblTargetTitle = New Label()
+        Me.lblTarget = New Label()
         Me.lblUserId = New Label()
         Me.txtUserId = New TextBox()
         Me.lblPassword = New Label()
@@ -27,18 +27,17 @@ Partial Class ProxyForm
         Me.btnCancel = New Button()
         Me.SuspendLayout()
         '
-        'lblProxyServerUrlTitle
+        'lblTargetTitle
         '
-        Me.lblProxyServerUrlTitle.AutoSize = True
-        Me.lblProxyServerUrlTitle.Location = New Point(12, 15)
-        Me.lblProxyServerUrlTitle.Name = "lblProxyServerUrlTitle"
-        Me.lblProxyServerUrlTitle.Text = "プロキシサーバ"
+        Me.lblTargetTitle.AutoSize = True
+        Me.lblTargetTitle.Location = New Point(12, 15)
+        Me.lblTargetTitle.Name = "lblTargetTitle"
         '
-        'lblProxyServerUrl
+        'lblTarget
         '
-        Me.lblProxyServerUrl.AutoSize = True
-        Me.lblProxyServerUrl.Location = New Point(100, 15)
-        Me.lblProxyServerUrl.Name = "lblProxyServerUrl"
+        Me.lblTarget.AutoSize = True
+        Me.lblTarget.Location = New Point(100, 15)
+        Me.lblTarget.Name = "lblTarget"
         '
         'lblUserId
         '
@@ -87,13 +86,13 @@ Partial Class ProxyForm
         Me.btnCancel.TabIndex = 3
         Me.btnCancel.Text = "キャンセル"
         '
-        'ProxyForm
+        'CredentialForm
         '
         Me.AcceptButton = Me.btnOK
         Me.CancelButton = Me.btnCancel
         Me.ClientSize = New Size(334, 152)
-        Me.Controls.Add(Me.lblProxyServerUrlTitle)
-        Me.Controls.Add(Me.lblProxyServerUrl)
+        Me.Controls.Add(Me.lblTargetTitle)
+        Me.Controls.Add(Me.lblTarget)
         Me.Controls.Add(Me.lblUserId)
         Me.Controls.Add(Me.txtUserId)
         Me.Controls.Add(Me.lblPassword)
@@ -103,15 +102,14 @@ Partial Class ProxyForm
         Me.FormBorderStyle = FormBorderStyle.FixedDialog
         Me.MaximizeBox = False
         Me.MinimizeBox = False
-        Me.Name = "ProxyForm"
+        Me.Name = "CredentialForm"
         Me.StartPosition = FormStartPosition.CenterScreen
-        Me.Text = "プロキシ認証"
         Me.ResumeLayout(False)
         Me.PerformLayout()
     End Sub
 
-    Friend WithEvents lblProxyServerUrlTitle As Label
-    Friend WithEvents lblProxyServerUrl As Label
+    Friend WithEvents lblTargetTitle As Label
+    Friend WithEvents lblTarget As Label
     Friend WithEvents lblUserId As Label
     Friend WithEvents txtUserId As TextBox
     Friend WithEvents lblPassword As Label
