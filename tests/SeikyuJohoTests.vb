@@ -69,6 +69,7 @@ Public Class SeikyuJohoTests
                                Assert.Equal([Enum].Result.Error, res.result)
                                Assert.Equal("STUB1001E", res.messageId)
                                Assert.Equal("ユーザIDまたはパスワードがありません。", res.message)
+                               Assert.True(res.HasLoginError)
                            End Sub)
     End Sub
 

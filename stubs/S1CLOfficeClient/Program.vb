@@ -7,7 +7,8 @@
 ' no dialog, so /s (silent) and /i (ignore warnings) change nothing.
 '   S1CLOfficeClient.exe /register     records its own path in
 '   HKLM\SOFTWARE\kaigo\eSeikyuClient\S1CLOfficeClient, value Path, where the library looks.
-' Exit codes: 4096 received, 4097 a listed file is missing (form error), 1 no login data.
+' Exit codes: 4096 received, 4097 a listed file is missing (form error), 1 no login data (then
+' ShomeiToolReturnEnc.enc holds the user ID and no last connection time).
 Module Program
 
     Private key As Byte()
@@ -32,11 +33,13 @@ Module Program
 
         Dim userId = login.Element("ユーザID").Value
         Dim password = login.Element("パスワード").Value
+        Dim shomeiToolReturn = param.Element("暗号化署名ツール処理結果出力先ファイル名").Value
         If userId = "" OrElse password = "" Then
+            Encrypt(shomeiToolReturn, New XElement("署名ツール処理結果", New XElement("ユーザID", userId)))
             WriteErrorInfo(param, 1, "STUB1001E", "ユーザIDまたはパスワードがありません。")
             Return 1
         End If
-        Encrypt(param.Element("暗号化署名ツール処理結果出力先ファイル名").Value,
+        Encrypt(shomeiToolReturn,
                 New XElement("署名ツール処理結果", New XElement("ユーザID", userId), New XElement("パスワード", password), New XElement("ログイン後最終通信日時", Now.ToString("yyyyMMddHHmmss"))))
 
         Dim files = targetList.Elements().Select(Function(e) e.Value).ToList()
