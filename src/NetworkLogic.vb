@@ -519,14 +519,14 @@ Class NetworkLogic
         'WebRequestオブジェクトの生成
         Dim request As HttpWebRequest = CreateWebRequest(requestParameters.Length, timeOut, proxy)
 
-        '請求受付システムに送信
-        SendToSeikyuUketsuke(request, requestParameters)
-
         Dim processNameJP As String = LabeledEnumAttribute.GetLabel(processName)
 
         '請求受付システムからの受信
         Dim response As Response = Nothing
         Try
+            '請求受付システムに送信
+            SendToSeikyuUketsuke(request, requestParameters)
+
             response = ReceiveFromSeikyuUketsuke(request.GetResponse, processNameJP)
 
         Catch ex As WebException
