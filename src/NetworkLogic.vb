@@ -532,6 +532,8 @@ Class NetworkLogic
         Catch ex As WebException
             ' A timeout becomes an ordinary "0002" result without an exception. Every other
             ' WebException is attached to the Response and is rethrown by CallSendShoriJoho.
+            ' An error reply that came with it is closed, which frees its connection.
+            If ex.Response IsNot Nothing Then ex.Response.Close()
             If ex.Status = WebExceptionStatus.Timeout Then
                 'タイムアウト
                 Dim resds As ResponseDataSet = New ResponseDataSet
