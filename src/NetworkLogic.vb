@@ -1592,6 +1592,10 @@ Class NetworkLogic
             ' Any other failure, including a failed Process.Start, is reported as a registry value
             ' error.
             Throw New DataAccessException("レジストリ値の取得エラー", False)
+        Finally
+            ' The temporary folder is removed even when the tool did not start or its results
+            ' could not be read.
+            DeleteTempDirectory(astrTempPath)
         End Try
 
     End Function
