@@ -1,4 +1,4 @@
-' Job 2: SendSeikyuJoho.
+' Submitting claim files through the signing tool: SendSeikyuJoho.
 Public Class SeikyuJohoTests
 
     Private Const ToolKey As String = "SOFTWARE\kaigo\eSeikyuClient\S1CLOfficeClient"

@@ -1,4 +1,4 @@
-' Job 1: CallSendShoriJoho.
+' Processing requests to the claims reception service: CallSendShoriJoho.
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 Public Class ShoriJohoTests
