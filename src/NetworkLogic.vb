@@ -675,14 +675,14 @@ Class NetworkLogic
     Private Shared Function ReceiveFromSeikyuUketsuke(paramResponse As WebResponse, processNameJP As String) As Response
         Dim response As Response = Nothing
         ' The Using disposes the WebResponse passed in, so the caller must not use it afterwards.
-        Using paramResponseStream As WebResponse = paramResponse
-            Using response_Stream As Stream = paramResponseStream.GetResponseStream()
+        Using paramResponse
+            Using responseStream As Stream = paramResponse.GetResponseStream()
 
                 'XMLが返ってきた場合の処理
-                If paramResponseStream.ContentType.Contains("xml") Then
+                If paramResponse.ContentType.Contains("xml") Then
                     Try
                         Dim bodyStr As String
-                        Using sr As StreamReader = New StreamReader(response_Stream, System.Text.Encoding.UTF8)
+                        Using sr As StreamReader = New StreamReader(responseStream, System.Text.Encoding.UTF8)
                             bodyStr = sr.ReadToEnd()
                             ' Every line break is normalised to CRLF. CRLF and bare LF are first
                             ' turned into the two-character text "\n", then every "\n" becomes
@@ -709,19 +709,19 @@ Class NetworkLogic
 
                         ' A reply that cannot be parsed gets an exception with ReceiveFailure
                         ' attached, so it surfaces as a thrown WebException.
-                        Dim wex As New WebException(String.Format(exMsg, processNameJP), ex, WebExceptionStatus.ReceiveFailure, paramResponseStream)
+                        Dim wex As New WebException(String.Format(exMsg, processNameJP), ex, WebExceptionStatus.ReceiveFailure, paramResponse)
                         response = New Response(resds, Nothing, False, wex, WebExceptionStatus.ReceiveFailure)
                     End Try
 
                     'HTMLが返ってきた場合の処理
-                ElseIf paramResponseStream.ContentType.Contains("html") Then
+                ElseIf paramResponse.ContentType.Contains("html") Then
                     Dim whNm As String = "ISF"
                     Dim msg As String = LabeledEnumAttribute.GetLabel(MessageID.S1DSM2002E)
                     Try
 
                         '帳票出力対象を取得
                         Dim html As String = String.Empty
-                        Using sr As StreamReader = New StreamReader(response_Stream, System.Text.Encoding.UTF8)
+                        Using sr As StreamReader = New StreamReader(responseStream, System.Text.Encoding.UTF8)
                             html = sr.ReadToEnd
                         End Using
 
@@ -767,7 +767,7 @@ Class NetworkLogic
                     resds.ShoriKekkaJouhou.AddShoriKekkaJouhouRow(dr)
                     ' An unexpected content type is reported with the type in the message and is
                     ' thrown by CallSendShoriJoho.
-                    Dim mes As String = String.Format(LabeledEnumAttribute.GetLabel(MessageID.ContentType), paramResponseStream.ContentType)
+                    Dim mes As String = String.Format(LabeledEnumAttribute.GetLabel(MessageID.ContentType), paramResponse.ContentType)
                     Dim wex As New WebException(mes, WebExceptionStatus.ReceiveFailure)
                     response = New Response(resds, Nothing, False, wex, WebExceptionStatus.ReceiveFailure)
                 End If
@@ -1515,13 +1515,13 @@ Class NetworkLogic
     End Sub
 
     ''' <summary>
-    ''' Computes a modulus-10 check digit with weight aintWait on every second digit, counting from
+    ''' Computes a modulus-10 check digit with weight aintWeight on every second digit, counting from
     ''' the rightmost digit. Because weighting starts from the right, leading zeros lost by CLng do
     ''' not change the result: "01999" and "1999" give the same digit. Worked example for 13999:
     ''' weighted digits 9,9,1 give 9,9,2 and unweighted digits 9,3 are added, so the sum is 32, the
     ''' remainder is 2, and the result is 8, giving "139998".
     ''' </summary>
-    Private Shared Function CalcM10W21CheckDigit(alngTarget As Long, Optional aintWait As Integer = 2) As Integer
+    Private Shared Function CalcM10W21CheckDigit(alngTarget As Long, Optional aintWeight As Integer = 2) As Integer
 
         If IsNothing(alngTarget) Then
             'nullは不正なデータ
@@ -1536,13 +1536,13 @@ Class NetworkLogic
         strTarget = CStr(alngTarget)
         intKeta = Len(strTarget)
         For i = intKeta To 1 Step -2
-            If CInt(Mid(strTarget, i, 1)) * aintWait \ 10 = 0 Then
-                intCheckSum = intCheckSum + CInt(Mid(strTarget, i, 1)) * aintWait
+            If CInt(Mid(strTarget, i, 1)) * aintWeight \ 10 = 0 Then
+                intCheckSum = intCheckSum + CInt(Mid(strTarget, i, 1)) * aintWeight
             Else
                 ' Mod binds tighter than +, so this is (digit * weight) Mod 10 + 1, for example 9
                 ' * 2 = 18 gives 9. That equals the digit sum of the product only while the
                 ' product stays below 20, which holds for the default weight of 2.
-                intCheckSum = intCheckSum + CInt(Mid(strTarget, i, 1)) * aintWait Mod 10 + 1
+                intCheckSum = intCheckSum + CInt(Mid(strTarget, i, 1)) * aintWeight Mod 10 + 1
             End If
         Next
 
