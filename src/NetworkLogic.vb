@@ -617,14 +617,13 @@ Class NetworkLogic
     ''' <remarks>requestParameterではなく明示的に項目指定で置き換え</remarks>
     Private Shared Function SettingRequestData(dic As Dictionary(Of String, String), Optional verb As String = Nothing, Optional shoriMei As String = Nothing, Optional userId As String = Nothing, Optional password As String = Nothing, Optional nijuuLoginKeikokuMushiFlag As String = Nothing, Optional sessionYuukouFlag As String = Nothing) As Dictionary(Of String, String)
 
-        Dim fixDic As Dictionary(Of String, String) = dic
-        SettingDictionary(fixDic, "uji.verb", verb)
-        SettingDictionary(fixDic, "shoriMei", shoriMei)
-        SettingDictionary(fixDic, "userId", userId)
-        SettingDictionary(fixDic, "password", password)
-        SettingDictionary(fixDic, "nijuuLoginKeikokuMushiFlag", nijuuLoginKeikokuMushiFlag)
-        SettingDictionary(fixDic, "sessionYuukouFlag", sessionYuukouFlag)
-        Return fixDic
+        SettingDictionary(dic, "uji.verb", verb)
+        SettingDictionary(dic, "shoriMei", shoriMei)
+        SettingDictionary(dic, "userId", userId)
+        SettingDictionary(dic, "password", password)
+        SettingDictionary(dic, "nijuuLoginKeikokuMushiFlag", nijuuLoginKeikokuMushiFlag)
+        SettingDictionary(dic, "sessionYuukouFlag", sessionYuukouFlag)
+        Return dic
 
     End Function
 
@@ -936,7 +935,7 @@ Class NetworkLogic
         sb.Append("<到達番号>")
         sb.AppendLine("</到達番号>")
         sb.Append("<団体コード>")
-        Dim strTodofukenNo As String = sendInfo.todofukenNo & 999.ToString
+        Dim strTodofukenNo As String = sendInfo.todofukenNo & "999"
         sb.Append(strTodofukenNo & CalcM10W21CheckDigit(CLng(strTodofukenNo), 2).ToString)
         sb.AppendLine("</団体コード>")
         sb.Append("<手続識別子>")
@@ -1008,7 +1007,7 @@ Class NetworkLogic
 
         ' Item1020
         ' 受付行政機関ID
-        Dim strTodofukenNo As String = sendInfo.todofukenNo & 999.ToString
+        Dim strTodofukenNo As String = sendInfo.todofukenNo & "999"
         sb.AppendLine("<受付行政機関ID>" & strTodofukenNo & "</受付行政機関ID>")
 
         ' Item1030
@@ -1105,8 +1104,7 @@ Class NetworkLogic
 
         ' Item4120
         ' 請求先連合会
-        Dim strTodofukenNo2 As String = sendInfo.todofukenNo & 999.ToString
-        sb.AppendLine("<請求先連合会>" & strTodofukenNo2 & CalcM10W21CheckDigit(CLng(strTodofukenNo2), 2).ToString & "</請求先連合会>")
+        sb.AppendLine("<請求先連合会>" & strTodofukenNo & CalcM10W21CheckDigit(CLng(strTodofukenNo), 2).ToString & "</請求先連合会>")
 
         ' Item4130
         ' 事業所番号
@@ -1347,12 +1345,11 @@ Class NetworkLogic
         ' matching pair. Tag numbering starts at 1.
         For i As Integer = 0 To sendInfo.shoruiMeiCountDic.Count - 1
 
-            Dim mesaiShuruiAllData = sendInfo.shoruiMeiCountDic
             sb.Append("<請求書類名" & (i + 1).ToString & ">")
-            sb.Append(XmlUtil.ConvertEscapeString(mesaiShuruiAllData.Keys(i)))
+            sb.Append(XmlUtil.ConvertEscapeString(sendInfo.shoruiMeiCountDic.Keys(i)))
             sb.AppendLine("</請求書類名" & (i + 1).ToString & ">")
             sb.Append("<件数" & (i + 1).ToString & ">")
-            sb.Append(mesaiShuruiAllData.Values(i).ToString)
+            sb.Append(sendInfo.shoruiMeiCountDic.Values(i).ToString)
             sb.AppendLine("</件数" & (i + 1).ToString & ">")
 
         Next
@@ -1646,11 +1643,10 @@ Class NetworkLogic
                 resultData.result = [Enum].Result.FormError
             Else
                 If aintExitCode = -1 Then
-                    Dim ex As DataAccessException = New DataAccessException(resultData.message, True)
                     ' The temporary folder is removed before throwing, because
                     ' CreateSendResultData does not reach its own cleanup in this case.
                     DeleteTempDirectory(astrTempPath)
-                    Throw ex
+                    Throw New DataAccessException(resultData.message, True)
                 End If
 
                 resultData.result = [Enum].Result.Error
@@ -1720,10 +1716,6 @@ Class NetworkLogic
             If FileUtil.FileExists(strDenshiSeikyuUketsukeReturnEncPath, "情報") Then
 
                 Decrypter(aobjS1CLEnc, strDenshiSeikyuUketsukeReturnEncPath, strDenshiSeikyuUketsukeReturnPath)
-
-                If String.IsNullOrWhiteSpace(strDenshiSeikyuUketsukeReturnPath) Then
-                    strDenshiSeikyuUketsukeReturnPath = Path.Combine(astrTempPath, "DenshiSeikyuUketsukeReturn.xml")
-                End If
 
                 'gamenHtmlの数値を取得する。
                 Dim strHTML As String
